@@ -338,6 +338,7 @@ Public Class main
     Dim ptrLog As New dlgLog(AddressOf Privlog)
     Sub Privlog(ByVal message As String, ByVal filename As String, ByVal updatelabel As Boolean)
         If updatelabel Then Label1.Text = message
+        System.IO.File.AppendAllText(filename, message & Environment.NewLine)
     End Sub
 
     Private Sub CreateShortCut(ByVal FileName As String, ByVal Title As String, ByVal directory As String)

@@ -1,5 +1,5 @@
 Module variables
-    Public site1 As String = "https://updates.example/swissPhone/"
-    Public site2 As String = "https://mirror.example/swissPhone/"
+    Public site1 As String = If(Environment.GetEnvironmentVariable("SITE1"), "https://updates.example/swissPhone/")
+    Public site2 As String = If(Environment.GetEnvironmentVariable("SITE2"), "https://mirror.example/swissPhone/")
 
 End Module
