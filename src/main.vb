@@ -209,7 +209,7 @@ Public Class main
 
         Panel2.Width = (Me.Width - 46) * CDbl(progress) / 100
 
-        Panel1.Width = ((Me.Width - 46) / filesToINstall) * (DownloadedFiles + 1) + ((Me.Width - 46) / filesToINstall) * CDbl(progress) / 100
+        Panel1.Width = ((Me.Width - 46) / filesToINstall) * DownloadedFiles + ((Me.Width - 46) / filesToINstall) * CDbl(progress) / 100
         Panel1.Refresh()
         Console.WriteLine("d=" & DownloadedFiles & " progress=" & Panel1.Width)
     End Sub
