@@ -114,7 +114,7 @@ Public Class main
                     Dim p As Process = New Process()
                     p.StartInfo.FileName = "regsvr32.exe"
                     p.StartInfo.UseShellExecute = False
-                    p.StartInfo.Arguments = " /s """ & Replace(Replace(InstallPath & el.name, "/", "\"), """", "") & """"
+                    p.StartInfo.Arguments = " /s """ & Replace(Replace(InstallPath & IIf(el.location Is Nothing, Nothing, el.location & "/") & el.name, "/", "\"), """", "") & """"
                     p.Start()
                     p.Close()
                 Catch ex As Exception
@@ -123,7 +123,7 @@ Public Class main
         Next
         For Each el In filelist.Where(Function(f) f.name.EndsWith(".exe.config"))
             Dim doc As New XmlDocument()
-            doc.Load(Replace(InstallPath & el.name, "/", "\"))
+            doc.Load(Replace(InstallPath & IIf(el.location Is Nothing, Nothing, el.location & "/") & el.name, "/", "\"))
             Dim li = doc.SelectNodes("/configuration/appSettings/*")
             For Each node As XmlNode In li
                 If LCase(node.Name) = "add" Then

@@ -133,6 +133,8 @@ Public Class LauncherTests
 
     <Fact>
     Sub FreshInstall_FetchesEveryEntryRegistersMakesTheShortcutAndStartsTheProgram()
+        File.Copy(Path.Combine(Site, "1.0/telefono.ocx"), Path.Combine(Site, "1.0/dati/scheda.ocx"))
+        EditSite("1.0/filelist.xml", "</files>", "<file location=""dati"" register=""true"" update=""no"">scheda.ocx</file></files>")
         Dim output = RunToEnd(Serve(), Nowhere)
         For Each f In {"SwissPhone.exe", "SwissPhone.exe.config", "telefono.ocx", "dati/rubrica.xml"}
             Assert.Equal(File.ReadAllBytes(Path.Combine(Site, "1.0", f)), File.ReadAllBytes(Install & f))
@@ -140,7 +142,7 @@ Public Class LauncherTests
         Dim bars = output.Split(Chr(10)).Where(Function(l) l.StartsWith("d=")).ToList()
         Assert.Equal("d=0 progress=0", bars.First().Trim())
         Assert.Contains(bars, Function(l) l.StartsWith("d=3 "))
-        Assert.Equal("/s \drarezo\thephone\telefono.ocx" & Chr(10), File.ReadAllText(Path.Combine(Work, "regsvr32.log")))
+        Assert.Equal("/s \drarezo\thephone\telefono.ocx" & Chr(10) & "/s \drarezo\thephone\dati\scheda.ocx" & Chr(10), File.ReadAllText(Path.Combine(Work, "regsvr32.log")))
         Assert.Contains("TargetPath=\drarezo\thephone\SwissPhone.exe", File.ReadAllText("/SwissPhone.lnk"))
         Assert.Equal("Avviato da " & Install & "SwissPhone.exe" & Environment.NewLine, File.ReadAllText(Path.Combine(Work, "swissphone_avviato.log")))
     End Sub
@@ -194,14 +196,20 @@ Public Class LauncherTests
 
     <Fact>
     Sub AConfigKeptByUpdateNo_IsFetchedAgainOnlyWhenItsConfigversionDiffers()
+        File.Copy(Path.Combine(Site, "1.0/SwissPhone.exe.config"), Path.Combine(Site, "1.0/dati/Strumento.exe.config"))
+        EditSite("1.0/filelist.xml", "</files>", "<file location=""dati"" version=""1"" update=""no"">Strumento.exe.config</file></files>")
         Dim url = Serve()
         RunToEnd(url, Nowhere)
         EditSite("1.0/filelist.xml", "version=""1.0.0.0"">SwissPhone.exe", "version=""1.0.0.1"">SwissPhone.exe")
         EditSite("1.0/filelist.xml", "version=""1"" update=""no"">SwissPhone.exe.config", "version=""2"" update=""no"">SwissPhone.exe.config")
+        EditSite("1.0/filelist.xml", "version=""1"" update=""no"">Strumento.exe.config", "version=""2"" update=""no"">Strumento.exe.config")
         EditSite("1.0/SwissPhone.exe.config", "value=""1""", "value=""2""")
+        EditSite("1.0/dati/Strumento.exe.config", "value=""1""", "value=""2""")
         RunToEnd(url, Nowhere)
         Assert.Contains("Download completato  " & url & "1.0\\SwissPhone.exe.config", Log())
         Assert.Contains("value=""2""", File.ReadAllText(Install & "SwissPhone.exe.config"))
+        Assert.Contains("Download completato  " & url & "1.0\dati\Strumento.exe.config", Log())
+        Assert.Contains("value=""2""", File.ReadAllText(Install & "dati/Strumento.exe.config"))
 
         RunToEnd(url, Nowhere)
         Assert.Contains("SwissPhone.exe" & Environment.NewLine, Log())
