@@ -11,7 +11,7 @@ Public Class main
     Delegate Sub dlgClose(ByVal opacity As Double)
     Dim ptrmeclose As New dlgClose(AddressOf me_close)
 
-    Private filesToINstall As Integer = 0
+    Private filesToInstall As Integer = 0
     Private progressStep As Integer
     Private isInstalled As Boolean
     Private cango As Boolean = False
@@ -19,7 +19,7 @@ Public Class main
 
     End Sub
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub main_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Panel1.Top = Me.Height - Panel1.Height
         Panel1.Width = 0
@@ -30,7 +30,7 @@ Public Class main
             log("=================================================================================================================", "phone_installer.log", False)
             log("Launcher avviato...", "phone_installer.log", False)
             If Not InstallPath Is Nothing Then
-                currentSvrVersion = GetCurentServerVersion()
+                currentSvrVersion = GetCurrentServerVersion()
                 If Not currentSvrVersion Is Nothing Then
 
                     GetFileList()
@@ -73,10 +73,10 @@ Public Class main
     End Sub
     Private Sub install()
 
-        filesToINstall = filelist.Where(Function(el) el.isDir = False And ((el.localversion <> el.version Or el.localversion Is Nothing) And el.type <> "lnk") And (el.update <> "no" Or el.exists = False)).Count
+        filesToInstall = filelist.Where(Function(el) el.isDir = False And ((el.localversion <> el.version Or el.localversion Is Nothing) And el.type <> "lnk") And (el.update <> "no" Or el.exists = False)).Count
 
 
-        If filesToINstall = 0 Then
+        If filesToInstall = 0 Then
             log("SwissPhone aggiornato. ", "phone_installer.log", True)
             System.Threading.Thread.Sleep(300)
             log("SwissPhone aggiornato. ", "phone_installer.log", True)
@@ -95,7 +95,7 @@ Public Class main
 
         System.Threading.Thread.Sleep(1000)
 
-        progressStep = (Me.Width - 46) / filesToINstall
+        progressStep = (Me.Width - 46) / filesToInstall
 
         For Each el In filelist.Where(Function(f) f.isDir = False And ((f.localversion <> f.version Or f.localversion Is Nothing) And f.type <> "lnk") And (f.update <> "no" Or f.exists = False))
 
@@ -209,7 +209,7 @@ Public Class main
 
         Panel2.Width = (Me.Width - 46) * CDbl(progress) / 100
 
-        Panel1.Width = ((Me.Width - 46) / filesToINstall) * DownloadedFiles + ((Me.Width - 46) / filesToINstall) * CDbl(progress) / 100
+        Panel1.Width = ((Me.Width - 46) / filesToInstall) * DownloadedFiles + ((Me.Width - 46) / filesToInstall) * CDbl(progress) / 100
         Panel1.Refresh()
         Console.WriteLine("d=" & DownloadedFiles & " progress=" & Panel1.Width)
     End Sub
@@ -281,7 +281,7 @@ Public Class main
         Return elem
 
     End Function
-    Private Function GetCurentServerVersion() As String
+    Private Function GetCurrentServerVersion() As String
         Try
             current_site = site1
             Return (New System.Net.WebClient().DownloadString(site1 + "lastversion.txt"))
