@@ -59,8 +59,7 @@ Public Class main
     End Sub
     Private Sub dlg_me_close()
         Try
-            Dim myprocess = New Process()
-            myprocess.Start(InstallPath & "SwissPhone.exe")
+            Process.Start(InstallPath & "SwissPhone.exe")
             log(InstallPath & "SwissPhone.exe", "phone_installer.log", False)
         Catch ex As Exception
             MsgBox(ex.Message)
