@@ -8,8 +8,8 @@ Public Class main
     Private current_download As file
     Private DownloadedFiles As Integer = 0
 
-    Delegate Sub dlgClose(ByVal opacity As Double)
-    Dim ptrmeclose As New dlgClose(AddressOf me_close)
+    Delegate Sub dlgSetOpacity(ByVal opacity As Double)
+    Dim ptrSetOpacity As New dlgSetOpacity(AddressOf SetOpacity)
 
     Private filesToInstall As Integer = 0
     Private progressStep As Integer
@@ -54,10 +54,10 @@ Public Class main
         End If
     End Sub
 
-    Private Sub me_close(opacity As Double)
+    Private Sub SetOpacity(opacity As Double)
         Me.Opacity = opacity / 100
     End Sub
-    Private Sub dlg_me_close()
+    Private Sub StartProgramAndClose()
         Try
             Process.Start(InstallPath & "SwissPhone.exe")
             log(InstallPath & "SwissPhone.exe", "phone_installer.log", False)
@@ -65,7 +65,7 @@ Public Class main
             MsgBox(ex.Message)
         End Try
         For o = 100 To 0 Step -1
-            Me.Invoke(ptrmeclose, o)
+            Me.Invoke(ptrSetOpacity, o)
             Threading.Thread.Sleep(10)
         Next
         End
@@ -84,7 +84,7 @@ Public Class main
             System.Threading.Thread.Sleep(300)
             log("SwissPhone aggiornato. ", "phone_installer.log", True)
             System.Threading.Thread.Sleep(300)
-            Me.dlg_me_close()
+            Me.StartProgramAndClose()
             Exit Sub
         End If
 
@@ -159,7 +159,7 @@ Public Class main
         System.Threading.Thread.Sleep(300)
 
         log("SwissPhone aggiornato.", "phone_installer.log", True)
-        dlg_me_close()
+        StartProgramAndClose()
     End Sub
 
     Private Sub singleDownload()
