@@ -8,8 +8,6 @@ Namespace My.Resources
 
         Private resourceMan As Global.System.Resources.ResourceManager
 
-        Private resourceCulture As Global.System.Globalization.CultureInfo
-
         Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
@@ -21,61 +19,61 @@ Namespace My.Resources
 
         Friend ReadOnly Property logo_white() As Global.System.Drawing.Bitmap
             Get
-                Return CType(ResourceManager.GetObject("logo_white", resourceCulture), Global.System.Drawing.Bitmap)
+                Return CType(ResourceManager.GetObject("logo_white"), Global.System.Drawing.Bitmap)
             End Get
         End Property
 
         Friend ReadOnly Property _all_repositories_unavailable() As String
             Get
-                Return ResourceManager.GetString("_all_repositories_unavailable", resourceCulture)
+                Return ResourceManager.GetString("_all_repositories_unavailable")
             End Get
         End Property
 
         Friend ReadOnly Property _critical_error() As String
             Get
-                Return ResourceManager.GetString("_critical_error", resourceCulture)
+                Return ResourceManager.GetString("_critical_error")
             End Get
         End Property
 
         Friend ReadOnly Property _cannot_create_dir() As String
             Get
-                Return ResourceManager.GetString("_cannot_create_dir", resourceCulture)
+                Return ResourceManager.GetString("_cannot_create_dir")
             End Get
         End Property
 
         Friend ReadOnly Property _require_admin() As String
             Get
-                Return ResourceManager.GetString("_require_admin", resourceCulture)
+                Return ResourceManager.GetString("_require_admin")
             End Get
         End Property
 
         Friend ReadOnly Property _high_privileges_required() As String
             Get
-                Return ResourceManager.GetString("_high_privileges_required", resourceCulture)
+                Return ResourceManager.GetString("_high_privileges_required")
             End Get
         End Property
 
         Friend ReadOnly Property _failed() As String
             Get
-                Return ResourceManager.GetString("_failed", resourceCulture)
+                Return ResourceManager.GetString("_failed")
             End Get
         End Property
 
         Friend ReadOnly Property _downloading() As String
             Get
-                Return ResourceManager.GetString("_downloading", resourceCulture)
+                Return ResourceManager.GetString("_downloading")
             End Get
         End Property
 
         Friend ReadOnly Property _of() As String
             Get
-                Return ResourceManager.GetString("_of", resourceCulture)
+                Return ResourceManager.GetString("_of")
             End Get
         End Property
 
         Friend ReadOnly Property _downloaded() As String
             Get
-                Return ResourceManager.GetString("_downloaded", resourceCulture)
+                Return ResourceManager.GetString("_downloaded")
             End Get
         End Property
     End Module
